@@ -2,6 +2,7 @@
 Public Class WatcherTests
     Private Shared ReadOnly Exe As String = GetType(WatcherTests).Assembly.GetCustomAttributes(Of AssemblyMetadataAttribute)().First(Function(a) a.Key = "Exe").Value
     Private ReadOnly Work As String = Directory.CreateTempSubdirectory().FullName
+    Private ReadOnly Recorded As String = Path.Combine(Work, "watchresult.txt")
 
     ' Starts the program in Work with this watchlist (none when Nothing), hands it to check, and ends it whatever happens.
     Private Sub Run(watchlist() As String, check As Action(Of Process))
@@ -28,8 +29,7 @@ Public Class WatcherTests
     End Function
 
     Private Function Result() As String
-        Dim recorded = Path.Combine(Work, "watchresult.txt")
-        Return If(File.Exists(recorded), File.ReadAllText(recorded), "")
+        Return If(File.Exists(Recorded), File.ReadAllText(Recorded), "")
     End Function
 
     ' Drops a new archive and tells whether it becomes the whole recorded result in time.
@@ -84,17 +84,17 @@ Public Class WatcherTests
 
     <Fact>
     Public Sub RecordReplacesResultAndGoesOnWhenItCannotWrite()
-        Dim folder = Directory.CreateDirectory(Path.Combine(Work, "in")).FullName, recorded = Path.Combine(Work, "watchresult.txt")
-        File.WriteAllText(recorded, "old" & ControlChars.NewLine)
+        Dim folder = Directory.CreateDirectory(Path.Combine(Work, "in")).FullName
+        File.WriteAllText(Recorded, "old" & ControlChars.NewLine)
         Run({folder & "|0"},
             Sub(program)
                 Arm(folder)
-                File.Delete(recorded)
-                Directory.CreateDirectory(recorded)
+                File.Delete(Recorded)
+                Directory.CreateDirectory(Recorded)
                 File.WriteAllText(Path.Combine(folder, "blocked.zip"), "")
                 ' Gives the failed write time to happen while the folder still blocks it.
                 Assert.False(Within(Function() program.HasExited, 1))
-                Directory.Delete(recorded)
+                Directory.Delete(Recorded)
                 Assert.True(Drop(Path.Combine(folder, "after.zip")))
             End Sub)
     End Sub
