@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Security.Permissions
 Public Class Watcher
     Shared mDoneDisplay As Boolean = False
+    Shared mResultLock As New Object
     Public Shared Sub Main()
         Run()
     End Sub
@@ -32,9 +33,9 @@ Public Class Watcher
                     tmpFSW = New FileSystemWatcher()
                     tmpFSW.Path = temparr(0)
                     tmpFSW.Filter = "*.zip"
-                    ' Each non-blank line must be "path|flag" with a numeric flag, or this line
-                    ' throws. Flag 1 watches subfolders; any other number does not.
-                    If CInt(temparr(1)) = 1 Then
+                    ' Each non-blank line is "path|flag". Flag 1 watches subfolders; any other
+                    ' flag, or none, does not.
+                    If UBound(temparr) > 0 AndAlso Val(temparr(1)) = 1 Then
                         tmpFSW.IncludeSubdirectories = True
                     Else
                         tmpFSW.IncludeSubdirectories = False
@@ -51,10 +52,16 @@ Public Class Watcher
         Loop
     End Sub
     Private Shared Sub OnCreated(ByVal source As Object, ByVal e As FileSystemEventArgs)
-        SaveTextToFile(e.FullPath & ControlChars.NewLine, Environment.CurrentDirectory & "\watchresult.txt", "")
+        Dim errInfo As String = ""
+        ' Events arrive on several threads at once; one write at a time keeps each path from being dropped.
+        SyncLock mResultLock
+            If Not SaveTextToFile(e.FullPath & ControlChars.NewLine, Environment.CurrentDirectory & "\watchresult.txt", errInfo) Then
+                Console.WriteLine(e.FullPath & ": " & errInfo)
+            End If
+        End SyncLock
         mDoneDisplay = True
     End Sub
-    Public Shared Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Boolean
+    Public Shared Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
         Dim objReader As StreamWriter
         Try
