@@ -63,13 +63,13 @@ Public Class Watcher
     End Sub
     Public Shared Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
-        Dim objReader As StreamWriter
+        Dim objWriter As StreamWriter
         Try
             ' Append is False, so each new archive replaces the file's contents, and
             ' watchresult.txt holds only the most recently created path.
-            objReader = New StreamWriter(FullPath, False)
-            objReader.Write(strData)
-            objReader.Close()
+            objWriter = New StreamWriter(FullPath, False)
+            objWriter.Write(strData)
+            objWriter.Close()
             bAns = True
         Catch Ex As Exception
             ErrInfo = Ex.Message
